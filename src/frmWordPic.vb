@@ -31,30 +31,37 @@ Public Class frmWordPic
         If ibMode > 0 Then
             ' When ibMode is 2, strFileType is already "emf", so Case Else only ever runs with
             ' ibMode 1.
-            Select Case strFileType
-                Case "emf", "emz", "wmf", "wmz"
-                    ' The outer Case admits only these four types, so one branch always sets
-                    ' cbform before it is used.
-                    If "emf" = strFileType OrElse "emz" = strFileType Then
-                        cbform = DataFormats.GetFormat("EnhancedMetafile")
-                    ElseIf "wmf" = strFileType OrElse "wmz" = strFileType Then
-                        cbform = DataFormats.GetFormat("MetaFilePict")
-                    End If
-                    btImage = ClipboardEx.GetBytes(cbform.Name)
-                    ' The preview image is decoded from the uncompressed bytes, before any GZip
-                    ' step replaces them.
-                    bmpImage = Image.FromStream(New MemoryStream(btImage))
-                    If "emz" = strFileType OrElse "wmz" = strFileType Then
-                        btImage = MyGZipCompressBytes(btImage)
-                    End If
-                    strPictureName += "." + strFileType
-                    MySaveBinaryFile(btImage, strPictureName, 0L, FileMode.Create)
-                Case Else
-                    imgFmt = modImageTool.GetImageFormat(strFileType)
-                    strPictureName += "." + strFileType
-                    bmpImage = ClipboardEx.GetImage(CType(ibMode, ClipboardEx.ClipboardImageFormat))
-                    bmpImage.Save(strPictureName, imgFmt)
-            End Select
+            Try
+                Select Case strFileType
+                    Case "emf", "emz", "wmf", "wmz"
+                        ' The outer Case admits only these four types, so one branch always sets
+                        ' cbform before it is used.
+                        If "emf" = strFileType OrElse "emz" = strFileType Then
+                            cbform = DataFormats.GetFormat("EnhancedMetafile")
+                        ElseIf "wmf" = strFileType OrElse "wmz" = strFileType Then
+                            cbform = DataFormats.GetFormat("MetaFilePict")
+                        End If
+                        btImage = ClipboardEx.GetBytes(cbform.Name)
+                        ' The preview image is decoded from the uncompressed bytes, before any GZip
+                        ' step replaces them.
+                        bmpImage = Image.FromStream(New MemoryStream(btImage))
+                        If "emz" = strFileType OrElse "wmz" = strFileType Then
+                            btImage = MyGZipCompressBytes(btImage)
+                        End If
+                        strPictureName += "." + strFileType
+                        MySaveBinaryFile(btImage, strPictureName, 0L, FileMode.Create)
+                    Case Else
+                        imgFmt = modImageTool.GetImageFormat(strFileType)
+                        strPictureName += "." + strFileType
+                        bmpImage = ClipboardEx.GetImage(CType(ibMode, ClipboardEx.ClipboardImageFormat))
+                        bmpImage.Save(strPictureName, imgFmt)
+                End Select
+            Catch ex As Exception
+                ' A shape that cannot be saved reports it and returns "", so the caller reuses its
+                ' number.
+                Status = "儲存 " + strPictureName + " 失敗：" + ex.Message
+                Return ""
+            End Try
             wdPicBox.Image = bmpImage
             wdPicBox.Refresh()
             Threading.Thread.Sleep(1)
@@ -162,7 +169,7 @@ Public Class frmWordPic
                                         iCount += 1
                                         ' For example, sheet "Sheet1" with iCount 7 gives
                                         ' "Sheet100007" plus the extension.
-                                        strPicFile = ClipboardImageSave(txtPicDir.Text + "\" & sheet.Name & iCount.ToString("00000"), strFileType, bClipAsMetafile)
+                                        strPicFile = ClipboardImageSave(Path.Combine(txtPicDir.Text, sheet.Name & iCount.ToString("00000")), strFileType, bClipAsMetafile)
                                         If strPicFile.Length > 0 Then
                                             Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
                                         Else
@@ -182,7 +189,7 @@ Public Class frmWordPic
                             Try
                                 .Item(iShapeI).Copy()
                                 iCount += 1
-                                strPicFile = ClipboardImageSave(txtPicDir.Text + "\" & sheet.Name & iCount.ToString("00000"), strFileType, bClipAsMetafile)
+                                strPicFile = ClipboardImageSave(Path.Combine(txtPicDir.Text, sheet.Name & iCount.ToString("00000")), strFileType, bClipAsMetafile)
                                 If strPicFile.Length > 0 Then
                                     Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
                                 Else
@@ -251,7 +258,7 @@ Public Class frmWordPic
                                 wdApp.Selection.Copy()
                                 iCount += 1
                                 ' Files are named wdpic00001, wdpic00002 and so on inside outPath.
-                                strPicFile = ClipboardImageSave(outPath + "\wdpic" + iCount.ToString("00000"), strFileType, bClipAsMetafile)
+                                strPicFile = ClipboardImageSave(Path.Combine(outPath, "wdpic" + iCount.ToString("00000")), strFileType, bClipAsMetafile)
                                 If strPicFile.Length > 0 Then
                                     Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
                                 Else
@@ -271,7 +278,7 @@ Public Class frmWordPic
                                 .Item(iShapeI).Select()
                                 wdApp.Selection.Copy()
                                 iCount += 1
-                                strPicFile = ClipboardImageSave(outPath + "\wdpic" + iCount.ToString("00000"), strFileType, bClipAsMetafile)
+                                strPicFile = ClipboardImageSave(Path.Combine(outPath, "wdpic" + iCount.ToString("00000")), strFileType, bClipAsMetafile)
                                 If strPicFile.Length > 0 Then
                                     Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
                                 Else

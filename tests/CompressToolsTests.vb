@@ -1,0 +1,30 @@
+''' <summary>
+''' modCompressTools: values through GZip and Deflate and back, and what corrupt input gives.
+''' </summary>
+Public Class CompressToolsTests
+    <Fact>
+    Public Sub ValuesRoundTripThroughGZipAndDeflate()
+        Dim arrGZip() As Byte = MyGZipCompress("擷取圖片 OfficePic")
+        Assert.Equal(&H1F, arrGZip(0))
+        Assert.Equal("擷取圖片 OfficePic", MyGZipDeCompress(arrGZip, VariantType.String))
+
+        Dim arrDeflate() As Byte = MyDeflateCompress(&H1020304, True)
+        Assert.Equal(New Byte() {1, 2, 3, 4}, MyDeflateDeCompress(arrDeflate))
+        Assert.Equal(&H1020304, MyDeflateDeCompress(arrDeflate, VariantType.Integer, True))
+        Assert.Equal(&H4030201, MyDeflateDeCompress(arrDeflate, VariantType.Integer))
+
+        Assert.Equal(2.5, MyGZipDeCompress(MyGZipCompress(2.5, True), VariantType.Double, True))
+        Assert.Equal(New Byte() {9, 8, 7}, MyGZipDeCompress(MyGZipCompress(New Byte() {9, 8, 7}, True)))
+    End Sub
+
+    <Fact>
+    Public Sub CorruptInputGivesWhatDecompressedBeforeTheFault()
+        Dim arrData() As Byte = Enumerable.Range(0, 200000).Select(Function(i) CByte((i * 7919) Mod 251)).ToArray()
+        Dim arrGZip() As Byte = MyGZipCompressBytes(arrData)
+        Dim arrPart() As Byte = MyGZipDeCompressBytes(arrGZip.Take(arrGZip.Length \ 2).ToArray())
+        Assert.InRange(arrPart.Length, 1, arrData.Length - 1)
+        Assert.Equal(arrData.Take(arrPart.Length), arrPart)
+
+        Assert.Empty(MyDeflateDeCompressBytes(New Byte() {&HFF, &HFF, &HFF}))
+    End Sub
+End Class
