@@ -31,37 +31,30 @@ Public Class frmWordPic
         If ibMode > 0 Then
             ' When ibMode is 2, strFileType is already "emf", so Case Else only ever runs with
             ' ibMode 1.
-            Try
-                Select Case strFileType
-                    Case "emf", "emz", "wmf", "wmz"
-                        ' The outer Case admits only these four types, so one branch always sets
-                        ' cbform before it is used.
-                        If "emf" = strFileType OrElse "emz" = strFileType Then
-                            cbform = DataFormats.GetFormat("EnhancedMetafile")
-                        ElseIf "wmf" = strFileType OrElse "wmz" = strFileType Then
-                            cbform = DataFormats.GetFormat("MetaFilePict")
-                        End If
-                        btImage = ClipboardEx.GetBytes(cbform.Name)
-                        ' The preview image is decoded from the uncompressed bytes, before any GZip
-                        ' step replaces them.
-                        bmpImage = Image.FromStream(New MemoryStream(btImage))
-                        If "emz" = strFileType OrElse "wmz" = strFileType Then
-                            btImage = MyGZipCompressBytes(btImage)
-                        End If
-                        strPictureName += "." + strFileType
-                        MySaveBinaryFile(btImage, strPictureName, 0L, FileMode.Create)
-                    Case Else
-                        imgFmt = modImageTool.GetImageFormat(strFileType)
-                        strPictureName += "." + strFileType
-                        bmpImage = ClipboardEx.GetImage(CType(ibMode, ClipboardEx.ClipboardImageFormat))
-                        bmpImage.Save(strPictureName, imgFmt)
-                End Select
-            Catch ex As Exception
-                ' A shape that cannot be saved reports it and returns "", so the caller reuses its
-                ' number.
-                Status = "儲存 " + strPictureName + " 失敗：" + ex.Message
-                Return ""
-            End Try
+            Select Case strFileType
+                Case "emf", "emz", "wmf", "wmz"
+                    ' The outer Case admits only these four types, so one branch always sets
+                    ' cbform before it is used.
+                    If "emf" = strFileType OrElse "emz" = strFileType Then
+                        cbform = DataFormats.GetFormat("EnhancedMetafile")
+                    ElseIf "wmf" = strFileType OrElse "wmz" = strFileType Then
+                        cbform = DataFormats.GetFormat("MetaFilePict")
+                    End If
+                    btImage = ClipboardEx.GetBytes(cbform.Name)
+                    ' The preview image is decoded from the uncompressed bytes, before any GZip
+                    ' step replaces them.
+                    bmpImage = Image.FromStream(New MemoryStream(btImage))
+                    If "emz" = strFileType OrElse "wmz" = strFileType Then
+                        btImage = MyGZipCompressBytes(btImage)
+                    End If
+                    strPictureName += "." + strFileType
+                    MySaveBinaryFile(btImage, strPictureName, 0L, FileMode.Create)
+                Case Else
+                    imgFmt = modImageTool.GetImageFormat(strFileType)
+                    strPictureName += "." + strFileType
+                    bmpImage = ClipboardEx.GetImage(CType(ibMode, ClipboardEx.ClipboardImageFormat))
+                    bmpImage.Save(strPictureName, imgFmt)
+            End Select
             wdPicBox.Image = bmpImage
             wdPicBox.Refresh()
             Threading.Thread.Sleep(1)

@@ -115,12 +115,12 @@ Public Class FormTests
             Assert.Equal(Emf(25), MyGZipDeCompressBytes(arrEmz))
             Assert.Equal(2, FileNames(frm.txtPicDir.Text).Length)
         End Using
-        ' Only the WMF picture offers a Windows metafile; the EMF one fails and gives up its number.
+        ' Only the WMF picture offers a Windows metafile; the EMF one fails and its number stays spent.
         Dim lstStatus As New List(Of String)
         Using frm As frmWordPic = Convert(strFile, "wmf", lstStatus:=lstStatus)
-            Assert.Equal({"wdpic00001.wmf"}, FileNames(frm.txtPicDir.Text))
-            Assert.Equal(Wmf().Skip(22), File.ReadAllBytes(Path.Combine(frm.txtPicDir.Text, "wdpic00001.wmf")))
-            Assert.Contains(lstStatus, Function(s) s.Contains("失敗"))
+            Assert.Equal({"wdpic00002.wmf"}, FileNames(frm.txtPicDir.Text))
+            Assert.Equal(Wmf().Skip(22), File.ReadAllBytes(Path.Combine(frm.txtPicDir.Text, "wdpic00002.wmf")))
+            Assert.Contains("在 InlineShapes.Item(1) 傳回物件無法辨識。", lstStatus)
             Assert.Equal("完成轉換輸出", lstStatus.Last())
         End Using
     End Sub
