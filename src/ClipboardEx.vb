@@ -10,7 +10,7 @@ Public Class ClipboardEx
 	End Enum
 
 	<System.Runtime.InteropServices.DllImport("user32.dll")> _
-	Private Shared Function GetClipboardData(ByVal uFormat As Integer) As Integer
+	Private Shared Function GetClipboardData(ByVal uFormat As Integer) As IntPtr
 	End Function
 	<System.Runtime.InteropServices.DllImport("user32.dll")> _
 	Private Shared Function IsClipboardFormatAvailable(ByVal uFormat As Integer) As Boolean
@@ -46,7 +46,7 @@ Public Class ClipboardEx
 		Public mm As Integer
 		Public xExt As Integer
 		Public yExt As Integer
-		Public hWMF As Integer
+		Public hWMF As IntPtr
 	End Structure
 
 	Private Shared m_MetaFileFormat As String() = {"EnhancedMetafile", "MetaFilePict"}
@@ -176,7 +176,7 @@ Public Class ClipboardEx
 
 						GlobalUnlock(hClipMemory)
 
-						Dim hWinMetaFile As New IntPtr(mMetaFilePict.hWMF)
+						Dim hWinMetaFile As IntPtr = mMetaFilePict.hWMF
 
 						GetBytes = GetWindowMetaFileArray(hWinMetaFile)
 					Case "Bitmap"
@@ -192,7 +192,7 @@ Public Class ClipboardEx
 
 						mMemoryStream.Close()
 
-						mBitmap.Clone()
+						mBitmap.Dispose()
 					Case Else
 						GetBytes = GetDataBlockArray(hClipMemory)
 				End Select
@@ -220,12 +220,16 @@ Public Class ClipboardEx
 			mFormat = GetExistFormatName(m_MetaFileFormat)
 		End If
 
-		' "Bitmap" and "System.Drawing.Bitmap" are read as Image objects. Every other name is read
-		' as a stream and decoded.
-		If InStr(LCase(mFormat), "bitmap") Then
+		' With no listed format present there is no image. "Bitmap" and "System.Drawing.Bitmap" are
+		' read as Image objects. Every other name is read as a stream and decoded; a metafile that
+		' the data object does not hand on as a stream is read through GetStream.
+		If String.IsNullOrEmpty(mFormat) Then
+			Return Nothing
+		ElseIf InStr(LCase(mFormat), "bitmap") Then
 			Return CType(mData.GetData(mFormat, True), System.Drawing.Image)
 		Else
-			mStream = CType(mData.GetData(mFormat, True), System.IO.MemoryStream)
+			mStream = TryCast(mData.GetData(mFormat, True), System.IO.MemoryStream)
+			If mStream Is Nothing Then mStream = GetStream(mFormat)
 
 			Return System.Drawing.Image.FromStream(mStream)
 		End If

@@ -55,7 +55,10 @@ Public Class frmWordPic
                     bmpImage = ClipboardEx.GetImage(CType(ibMode, ClipboardEx.ClipboardImageFormat))
                     bmpImage.Save(strPictureName, imgFmt)
             End Select
+            ' The picture shown before is let go once the new one is in the box.
+            Dim imgShown As Image = wdPicBox.Image
             wdPicBox.Image = bmpImage
+            If imgShown IsNot Nothing Then imgShown.Dispose()
             wdPicBox.Refresh()
             Threading.Thread.Sleep(1)
             Return strPictureName
@@ -84,8 +87,9 @@ Public Class frmWordPic
         Const strFilters As String = "Microsoft Word 文件 (*.doc;*.docx)|*.doc;*.docx|Microsoft Excel 文件 (*.xls;*.xlsx)|*.xls;*.xlsx|所有檔案 (*.*)|*.*"
 
         txtWordFile.Text = MyGetOpenFileName("", strFilters, 1, "", "")
-        If txtPicDir.Text.Length = 0 Then
-            ' When no picture folder has been chosen yet, it defaults to the document's folder.
+        If txtPicDir.Text.Length = 0 AndAlso txtWordFile.Text.Length > 0 Then
+            ' When no picture folder has been chosen yet, it defaults to the document's folder. A
+            ' cancelled dialog leaves the file box empty, and then there is no folder to take.
             txtPicDir.Text = Path.GetDirectoryName(txtWordFile.Text)
         End If
     End Sub
@@ -136,77 +140,82 @@ Public Class frmWordPic
 
         Status = "正在建立 Excel.Application 物件"
         xlApp = CreateObject("Excel.Application")
-        Status = "正在開啟 " + xlFileName
-        xlFile = xlApp.WorkBooks.Open(xlFileName)
+        ' Excel is quit in Finally, so a workbook that fails to open, or any later fault, leaves no
+        ' hidden Excel running.
+        Try
+            Status = "正在開啟 " + xlFileName
+            xlFile = xlApp.WorkBooks.Open(xlFileName)
 
-        'copy cell image as bitmap
-        strFileType = cboFileType.Text
-        SaveImageFormat = modImageTool.GetImageFormat(strFileType)
-        bClipAsMetafile = chkAutoExportEMF.Checked
+            'copy cell image as bitmap
+            strFileType = cboFileType.Text
+            SaveImageFormat = modImageTool.GetImageFormat(strFileType)
+            bClipAsMetafile = chkAutoExportEMF.Checked
 
-        ' iCount is not reset per sheet, so numbering runs on across the workbook.
-        iCount = 0
-        With xlFile
-            For iSheetI = 1 To .Sheets.Count
-                sheet = .Sheets(iSheetI)
-                With sheet
-                    ' iShapeCount counts Shapes only; chart copies below share the same running
-                    ' number.
-                    iShapeCount = .Shapes.Count
-                    With .Shapes
-                        For iShapeI = 1 To .Count
-                            Try
-                                Select Case .Item(iShapeI).Type
-                                    Case 13     'msoPicture = 13
-                                        .Item(iShapeI).Copy()
-                                        iCount += 1
-                                        ' For example, sheet "Sheet1" with iCount 7 gives
-                                        ' "Sheet100007" plus the extension.
-                                        strPicFile = ClipboardImageSave(Path.Combine(txtPicDir.Text, sheet.Name & iCount.ToString("00000")), strFileType, bClipAsMetafile)
-                                        If strPicFile.Length > 0 Then
-                                            Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
-                                        Else
-                                            ' Undoing the increment keeps file numbers free of
-                                            ' gaps when nothing was saved.
-                                            iCount -= 1
-                                        End If
-                                End Select
-                            Catch
-                                Status = "在 Shapes.Item(" & iShapeI & ") 傳回物件無法辨識。"
-                            End Try
-                        Next
+            ' iCount is not reset per sheet, so numbering runs on across the workbook.
+            iCount = 0
+            With xlFile
+                For iSheetI = 1 To .Sheets.Count
+                    sheet = .Sheets(iSheetI)
+                    With sheet
+                        ' iShapeCount counts Shapes only; chart copies below share the same running
+                        ' number.
+                        iShapeCount = .Shapes.Count
+                        With .Shapes
+                            For iShapeI = 1 To .Count
+                                Try
+                                    Select Case .Item(iShapeI).Type
+                                        Case 13     'msoPicture = 13
+                                            .Item(iShapeI).Copy()
+                                            iCount += 1
+                                            ' For example, sheet "Sheet1" with iCount 7 gives
+                                            ' "Sheet100007" plus the extension.
+                                            strPicFile = ClipboardImageSave(Path.Combine(txtPicDir.Text, sheet.Name & iCount.ToString("00000")), strFileType, bClipAsMetafile)
+                                            If strPicFile.Length > 0 Then
+                                                Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
+                                            Else
+                                                ' Undoing the increment keeps file numbers free of
+                                                ' gaps when nothing was saved.
+                                                iCount -= 1
+                                            End If
+                                    End Select
+                                Catch
+                                    Status = "在 Shapes.Item(" & iShapeI & ") 傳回物件無法辨識。"
+                                End Try
+                            Next
+                        End With
+
+                        With .ChartObjects
+                            For iShapeI = 1 To .Count
+                                Try
+                                    .Item(iShapeI).Copy()
+                                    iCount += 1
+                                    strPicFile = ClipboardImageSave(Path.Combine(txtPicDir.Text, sheet.Name & iCount.ToString("00000")), strFileType, bClipAsMetafile)
+                                    If strPicFile.Length > 0 Then
+                                        Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
+                                    Else
+                                        iCount -= 1
+                                    End If
+                                Catch
+                                    Status = "在 ChartObjects.Item(" & iShapeI & ") 傳回物件無法辨識。"
+                                End Try
+                            Next
+                        End With
                     End With
-
-                    With .ChartObjects
-                        For iShapeI = 1 To .Count
-                            Try
-                                .Item(iShapeI).Copy()
-                                iCount += 1
-                                strPicFile = ClipboardImageSave(Path.Combine(txtPicDir.Text, sheet.Name & iCount.ToString("00000")), strFileType, bClipAsMetafile)
-                                If strPicFile.Length > 0 Then
-                                    Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
-                                Else
-                                    iCount -= 1
-                                End If
-                            Catch
-                                Status = "在 ChartObjects.Item(" & iShapeI & ") 傳回物件無法辨識。"
-                            End Try
-                        Next
-                    End With
-                End With
-            Next
-            sheet = Nothing
-            Status = "正在清除剪貼簿"
-            ' The clipboard is cleared while the application is still open, then the workbook is
-            ' closed, and only then is Excel quit.
-            My.Computer.Clipboard.Clear()
-            Status = "正在關閉 " + xlFileName
-            .Close()
-        End With
-        xlFile = Nothing
-        Status = "正在釋放 Excel.Application 物件"
-        xlApp.quit()
-        xlApp = Nothing
+                Next
+                sheet = Nothing
+                Status = "正在清除剪貼簿"
+                ' The clipboard is cleared while the application is still open, then the workbook is
+                ' closed, and only then is Excel quit.
+                My.Computer.Clipboard.Clear()
+                Status = "正在關閉 " + xlFileName
+                .Close()
+            End With
+            xlFile = Nothing
+        Finally
+            Status = "正在釋放 Excel.Application 物件"
+            xlApp.quit()
+            xlApp = Nothing
+        End Try
         Status = "正在回收記憶體"
         ' The references are dropped first so this collection can reclaim the COM wrappers.
         GC.Collect()
@@ -223,76 +232,81 @@ Public Class frmWordPic
 
         Status = "正在建立 Word.Application 物件"
         wdApp = CreateObject("Word.Application")
-        Status = "正在開啟 " + wdFileName
-        wdFile = wdApp.Documents.Open(wdFileName)
+        ' Word is quit in Finally, so a document that fails to open, or any later fault, leaves no
+        ' hidden Word running.
+        Try
+            Status = "正在開啟 " + wdFileName
+            wdFile = wdApp.Documents.Open(wdFileName)
 
-        'copy inline shape image as bitmap
-        strFileType = cboFileType.Text
-        SaveImageFormat = modImageTool.GetImageFormat(strFileType)
-        bClipAsMetafile = chkAutoExportEMF.Checked
+            'copy inline shape image as bitmap
+            strFileType = cboFileType.Text
+            SaveImageFormat = modImageTool.GetImageFormat(strFileType)
+            bClipAsMetafile = chkAutoExportEMF.Checked
 
-        ' This stops Word from showing prompts that would block the automated loop.
-        wdApp.DisplayAlerts = 0
+            ' This stops Word from showing prompts that would block the automated loop.
+            wdApp.DisplayAlerts = 0
 
-        iCount = 0
-        With wdFile
-            ' The progress total counts inline and floating shapes together.
-            iShapeCount = .InlineShapes.Count + .Shapes.Count
-            With .InlineShapes
-                For iShapeI = 1 To .Count
-                    Try
-                        Select Case .Item(iShapeI).Type
-                            ' Only the listed type codes are copied; other items are skipped
-                            ' without touching iCount.
-                            Case 1, 2, 3, 4, 5, 12, 13, 14
-                                ' Copying goes through the application Selection, so the item must
-                                ' be selected first.
-                                .Item(iShapeI).Select()
-                                wdApp.Selection.Copy()
-                                iCount += 1
-                                ' Files are named wdpic00001, wdpic00002 and so on inside outPath.
-                                strPicFile = ClipboardImageSave(Path.Combine(outPath, "wdpic" + iCount.ToString("00000")), strFileType, bClipAsMetafile)
-                                If strPicFile.Length > 0 Then
-                                    Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
-                                Else
-                                    iCount -= 1
-                                End If
-                        End Select
-                    Catch
-                        Status = "在 InlineShapes.Item(" & iShapeI & ") 傳回物件無法辨識。"
-                    End Try
-                Next
+            iCount = 0
+            With wdFile
+                ' The progress total counts inline and floating shapes together.
+                iShapeCount = .InlineShapes.Count + .Shapes.Count
+                With .InlineShapes
+                    For iShapeI = 1 To .Count
+                        Try
+                            Select Case .Item(iShapeI).Type
+                                ' Only the listed type codes are copied; other items are skipped
+                                ' without touching iCount.
+                                Case 1, 2, 3, 4, 5, 12, 13, 14
+                                    ' Copying goes through the application Selection, so the item must
+                                    ' be selected first.
+                                    .Item(iShapeI).Select()
+                                    wdApp.Selection.Copy()
+                                    iCount += 1
+                                    ' Files are named wdpic00001, wdpic00002 and so on inside outPath.
+                                    strPicFile = ClipboardImageSave(Path.Combine(outPath, "wdpic" + iCount.ToString("00000")), strFileType, bClipAsMetafile)
+                                    If strPicFile.Length > 0 Then
+                                        Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
+                                    Else
+                                        iCount -= 1
+                                    End If
+                            End Select
+                        Catch
+                            Status = "在 InlineShapes.Item(" & iShapeI & ") 傳回物件無法辨識。"
+                        End Try
+                    Next
+                End With
+                With .Shapes
+                    For iShapeI = 1 To .Count
+                        Try
+                            Select Case .Item(iShapeI).Type
+                                Case -2, 1, 2, 3, 5, 6, 7, 8, 9, 10, 11, 12, 13, 15, 20, 21, 22, 24
+                                    .Item(iShapeI).Select()
+                                    wdApp.Selection.Copy()
+                                    iCount += 1
+                                    strPicFile = ClipboardImageSave(Path.Combine(outPath, "wdpic" + iCount.ToString("00000")), strFileType, bClipAsMetafile)
+                                    If strPicFile.Length > 0 Then
+                                        Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
+                                    Else
+                                        iCount -= 1
+                                    End If
+                            End Select
+                        Catch
+                            Status = "在 Shapes.Item(" & iShapeI & ") 傳回物件無法辨識。"
+                        End Try
+                    Next
+                End With
+                Status = "正在清除剪貼簿"
+                My.Computer.Clipboard.Clear()
+                Status = "正在關閉 " + wdFileName
+                .Close()
             End With
-            With .Shapes
-                For iShapeI = 1 To .Count
-                    Try
-                        Select Case .Item(iShapeI).Type
-                            Case -2, 1, 2, 3, 5, 6, 7, 8, 9, 10, 11, 12, 13, 15, 20, 21, 22, 24
-                                .Item(iShapeI).Select()
-                                wdApp.Selection.Copy()
-                                iCount += 1
-                                strPicFile = ClipboardImageSave(Path.Combine(outPath, "wdpic" + iCount.ToString("00000")), strFileType, bClipAsMetafile)
-                                If strPicFile.Length > 0 Then
-                                    Status = "[" & iCount & "/" & iShapeCount & "] 儲存 " + strPicFile
-                                Else
-                                    iCount -= 1
-                                End If
-                        End Select
-                    Catch
-                        Status = "在 Shapes.Item(" & iShapeI & ") 傳回物件無法辨識。"
-                    End Try
-                Next
-            End With
-            Status = "正在清除剪貼簿"
-            My.Computer.Clipboard.Clear()
-            Status = "正在關閉 " + wdFileName
-            .Close()
-        End With
-        wdFile = Nothing
-        Status = "正在釋放 Word.Application 物件"
-        ' Passing 0 quits Word without saving changes.
-        wdApp.Quit(0)
-        wdApp = Nothing
+            wdFile = Nothing
+        Finally
+            Status = "正在釋放 Word.Application 物件"
+            ' Passing 0 quits Word without saving changes.
+            wdApp.Quit(0)
+            wdApp = Nothing
+        End Try
         Status = "正在回收記憶體"
         GC.Collect()
         Status = "完成轉換輸出"

@@ -32,9 +32,9 @@ Module modCommonDialog
                 ' A single match anywhere in the name leaves the name as given, so "a.png.bak"
                 ' with "png" is kept too.
                 Case 1 ' OK!!，完全相同，不需要任何動作
-                ' Two matches keep only the text before the first one, taken from the lower-cased
-                ' copy: "Pic.PNG.png" with "png" becomes "pic.png".
-                Case 2 : strFile = arrFiles(0) & strExtName
+                ' Two matches keep only the text before the first one, in the case the user typed:
+                ' "Pic.PNG.png" with "png" becomes "Pic.png".
+                Case 2 : strFile = Strings.Left(strFile, arrFiles(0).Length) & strExtName
                 ' Three or more matches leave the name unchanged.
                 Case Else
             End Select
@@ -190,6 +190,8 @@ Module modCommonDialog
         '
         With fBD
             .ShowNewFolderButton = bAddNewFolder
+            ' A given folder is where the dialog starts.
+            If Len(strRootFolder) > 0 Then .SelectedPath = strRootFolder
             ' The dialog result is not tested. The return is whatever SelectedPath holds
             ' afterwards, which is empty for a new dialog that was cancelled.
             .ShowDialog()

@@ -91,14 +91,9 @@ Public Module modCompressTools
         Dim arrBytes(-1) As Byte
         '執行迴圈
         Do
-            ' A read that throws, as on corrupt or truncated data, ends the loop like end of
-            ' stream. Callers then get whatever decompressed before the failure, possibly nothing,
-            ' instead of an exception.
-            Try
-                nRead = srcStream.Read(arrBuff, 0, nBuffer)
-            Catch
-                nRead = 0
-            End Try
+            ' A read that throws, as on corrupt data, reaches the caller, so a failed decompression
+            ' is never taken for a whole result.
+            nRead = srcStream.Read(arrBuff, 0, nBuffer)
             If nRead <= 0 Then Exit Do
             '----------------------------------------------
             '原始陣列目前已有資料數

@@ -162,7 +162,7 @@ Module modFileTool
                     Case VariantType.Array, VariantType.DataObject, VariantType.Empty, VariantType.Error, VariantType.Null, VariantType.Object, VariantType.UserDefinedType
                         arrPart(indexInLayer) = ""
                     Case VariantType.Char, VariantType.String
-                        arrPart(indexInLayer) = """" & arrData(indexOutLayer)(indexInLayer) & """"
+                        arrPart(indexInLayer) = """" & Replace(arrData(indexOutLayer)(indexInLayer), """", """""") & """"
                     Case VariantType.Date
                         ' The "/" in this format is replaced by the current culture's date
                         ' separator.
@@ -362,11 +362,13 @@ Module modFileTool
         strDir = modFileTool.MyGetFileName(strFilename)
         ' A trailing "\" lists everything, and a name with ".", "*" or "?" is used as a pattern as
         ' it stands. Any other name must exist, since GetAttr throws if it does not, and a folder
-        ' is listed by its contents.
+        ' is listed by its contents, as if it had a trailing "\": it is then strPath itself.
         If Right(strFilename, 1) = "\" Then
             strFilename = strFilename & "*.*"
         ElseIf InStrRev(strFilename, ".") > 0 Or InStrRev(strFilename, "*") > 0 Or InStrRev(strFilename, "?") > 0 Then
         ElseIf FileSystem.GetAttr(strFilename) And FileAttribute.Directory Then
+            strPath = strFilename
+            strDir = ""
             strFilename = strFilename & "\*.*"
         End If
         ' FileSystem.Dir keeps a single shared enumeration, so this level's listing is read to the
@@ -560,15 +562,16 @@ Module modFileTool
         ' A missing or zero-length file, and any read error, give Nothing rather than an empty
         ' array.
         If Not fileInfo.Exists Then Return Nothing
+        Dim fsInput As FileStream = Nothing
         Try
-            Dim fsInput As FileStream, yValue As Long
+            Dim yValue As Long
 
             nLen = fileInfo.Length
             If nLen = 0 Then Return Nothing
-            ' GetLen > 0 caps the count to what remains after hFileSeek. A 100-byte file read from
-            ' 90 with GetLen 20 gives 10 bytes.
+            ' The count is what remains after hFileSeek, and GetLen > 0 caps it. A 100-byte file
+            ' read from 90 with GetLen 20 gives 10 bytes.
+            nLen = nLen - hFileSeek
             If GetLen > 0 Then
-                nLen = nLen - hFileSeek
                 If nLen > GetLen Then nLen = GetLen
             End If
             fsInput = fileInfo.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
@@ -579,6 +582,8 @@ Module modFileTool
             fsInput.Dispose()
             Return bytesFile
         Catch ex As System.Exception
+            ' The stream is closed even when the read fails.
+            If Not IsNothing(fsInput) Then fsInput.Close()
         End Try
 
     End Function

@@ -37,7 +37,7 @@ Module modIconTool
     ''' The field order must match the native LVCOLUMN, because the structure is passed by reference
     ''' to the list view.
     ''' </summary>
-    <StructLayout(LayoutKind.Sequential, Pack:=1, CharSet:=CharSet.Auto)>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)>
     Private Structure LVCOLUMN
         Dim mask As Integer
         Dim fmt As Integer
@@ -54,7 +54,7 @@ Module modIconTool
 
     'ListView ヘッダーにはハンドルオブジェクトでないとね
     <DllImport("user32.DLL", EntryPoint:="SendMessage", CharSet:=CharSet.Unicode)>
-    Private Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Int32, ByVal wParam As Int32, ByVal lParam As Int32) As Int32
+    Private Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Int32, ByVal wParam As Int32, ByVal lParam As IntPtr) As IntPtr
     End Function
 
     'Unicode
@@ -122,8 +122,8 @@ Module modIconTool
 
     End Enum
 
-    <DllImport("shell32.DLL", EntryPoint:="SHGetFileInfo", CharSet:=CharSet.Ansi)>
-    Private Function SHGetFileInfo(ByVal pszPath As String, ByVal dwFileAttributes As Int32, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Int32, ByVal uFlags As Int32) As Int32
+    <DllImport("shell32.DLL", EntryPoint:="SHGetFileInfo", CharSet:=CharSet.Unicode)>
+    Private Function SHGetFileInfo(ByVal pszPath As String, ByVal dwFileAttributes As Int32, ByRef psfi As SHFILEINFO, ByVal cbFileInfo As Int32, ByVal uFlags As Int32) As IntPtr
     End Function
 
     <DllImport("comctl32.DLL", EntryPoint:="ImageList_SetIconSize", CharSet:=CharSet.Auto)>
@@ -134,10 +134,11 @@ Module modIconTool
     Private Function ImageList_Add(ByVal hImageList As IntPtr, ByVal hbmImage As IntPtr, ByVal hbmMask As IntPtr) As Int32
     End Function
 
-    Private Declare Auto Function ExtractAssociatedIcon Lib "shell32.dll" (ByVal hInst As Integer, ByVal lpIconPath As String, ByVal lpiIcon As Integer) As IntPtr
+    Private Declare Auto Function ExtractAssociatedIcon Lib "shell32.dll" (ByVal hInst As IntPtr, ByVal lpIconPath As String, ByRef lpiIcon As Integer) As IntPtr
 
     Private Declare Auto Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Integer
 
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Private Structure SHFILEINFO
         Public hIcon As IntPtr
         Public iIcon As Int32
@@ -154,11 +155,11 @@ Module modIconTool
     Public Function ListView_GetHeader(ByVal hWndLV As IntPtr) As System.IntPtr
         Dim hWndHD As IntPtr
         ' LVM_GETHEADER returns the header control of the list view, or zero if there is none.
-        hWndHD = New IntPtr(SendMessage(hWndLV, ControlMessage.LVM_GETHEADER, 0, 0))
+        hWndHD = SendMessage(hWndLV, ControlMessage.LVM_GETHEADER, 0, IntPtr.Zero)
         Return hWndHD
     End Function
 
-    Public Function Header_SetImageList(ByVal hWndHD As IntPtr, ByVal hImageList As Integer) As Integer
+    Public Function Header_SetImageList(ByVal hWndHD As IntPtr, ByVal hImageList As IntPtr) As IntPtr
         ' HDM_SETIMAGELIST returns the header's previous image list handle, not the one passed in.
         hImageList = SendMessage(hWndHD, ControlMessage.HDM_SETIMAGELIST, 0, hImageList)
         Return hImageList
@@ -200,8 +201,8 @@ Module modIconTool
         Return ListView_SetColumn(hWnd, ColumnIndex, pCol)
     End Function
 
-    Public Function TreeViewSetImageList(ByVal hWnd As IntPtr, Optional ByVal iImageList As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON) As Integer
-        Dim iResult As Integer
+    Public Function TreeViewSetImageList(ByVal hWnd As IntPtr, Optional ByVal iImageList As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON) As IntPtr
+        Dim iResult As IntPtr
 
         ' Small icons are always requested here. With the default of 0, iImageList adds no size
         ' flag and is then sent as TVSIL_NORMAL.
@@ -218,8 +219,8 @@ Module modIconTool
 
     End Function
 
-    Public Function ListViewSetImageList(ByVal hWnd As IntPtr, Optional ByVal iImageList As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON) As Integer
-        Dim iResult As Integer
+    Public Function ListViewSetImageList(ByVal hWnd As IntPtr, Optional ByVal iImageList As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON) As IntPtr
+        Dim iResult As IntPtr
 
         iResult = SHGetFileIconHandle(Nothing, 0,
                                        enuIconSizeIndex.SHGFI_SYSICONINDEX Or
@@ -282,7 +283,10 @@ Module modIconTool
                                       Optional ByVal lpiIcon As Integer = 0,
                                       Optional ByVal nFlags As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON) As Image
         Dim hImg As Image
-        hImg = GetIconImageFromHandle(SHGetFileHIcon(strFile, lpiIcon, nFlags))
+        ' The shell's icon is copied into the image, then destroyed.
+        Dim hIcon As IntPtr = SHGetFileHIcon(strFile, lpiIcon, nFlags)
+        hImg = GetIconImageFromHandle(hIcon)
+        DestroyIcon(hIcon)
         Return hImg
     End Function
 
@@ -291,6 +295,7 @@ Module modIconTool
         ' that.
         Dim hIcon As New Icon(strFile)
         Dim hImg As Image = hIcon.ToBitmap
+        hIcon.Dispose()
         Return hImg
 
     End Function
@@ -309,11 +314,11 @@ Module modIconTool
                            Optional ByVal lpiIcon As Integer = 0,
                            Optional ByVal nFlags As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON,
                            Optional ByVal HandleIcon As enuHandleIcon = enuHandleIcon.[hIcon]
-                           ) As Integer
+                           ) As IntPtr
         Dim lRet As Integer
-        Dim hSysImLst As Integer
+        Dim hSysImLst As IntPtr
         Dim SHFI As SHFILEINFO
-        Dim hIconHandle As Integer
+        Dim hIconHandle As IntPtr
 
         SHFI = New SHFILEINFO
 
@@ -328,10 +333,10 @@ Module modIconTool
 
         Select Case HandleIcon
             Case enuHandleIcon.hIcon
-                Return SHFI.hIcon.ToInt32
+                Return SHFI.hIcon
 
             Case enuHandleIcon.iIcon
-                Return SHFI.iIcon
+                Return New IntPtr(SHFI.iIcon)
 
             Case enuHandleIcon.hImageList
                 Return hSysImLst
@@ -347,9 +352,9 @@ Module modIconTool
                            Optional ByVal lpiIcon As Integer = 0,
                            Optional ByVal nFlags As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON
                            ) As Integer
-        ' SHGFI_ICON is always added, so SHGetFileInfo fills hIcon and iIcon for the given flags.
-        nFlags = nFlags Or enuIconSizeIndex.SHGFI_ICON
-        Return SHGetFileIconHandle(strFile, lpiIcon, nFlags, enuHandleIcon.iIcon)
+        ' SHGFI_SYSICONINDEX is always added, so SHGetFileInfo fills iIcon without making an icon.
+        nFlags = nFlags Or enuIconSizeIndex.SHGFI_SYSICONINDEX
+        Return SHGetFileIconHandle(strFile, lpiIcon, nFlags, enuHandleIcon.iIcon).ToInt32
     End Function
 
     Public Function SHGetFileHIcon(ByVal strFile As String,
@@ -358,7 +363,7 @@ Module modIconTool
                            ) As System.IntPtr
         ' SHGFI_ICON is always added so hIcon is filled in. A failed lookup leaves it zero.
         nFlags = nFlags Or enuIconSizeIndex.SHGFI_ICON
-        Dim gg As System.IntPtr = New System.IntPtr(SHGetFileIconHandle(strFile, lpiIcon, nFlags, enuHandleIcon.hIcon))
+        Dim gg As System.IntPtr = SHGetFileIconHandle(strFile, lpiIcon, nFlags, enuHandleIcon.hIcon)
 
         Return gg
 
@@ -390,7 +395,7 @@ Module modIconTool
     Public Function myExtractAssociatedIcon(ByVal strFile As String, Optional ByVal lpiIcon As Integer = 0) As IntPtr
 
         ' ExtractAssociatedIcon uses this module handle of this assembly as its instance handle.
-        Dim hInt As Integer = MyGetHInstance()
+        Dim hInt As IntPtr = MyGetHInstance()
         Return ExtractAssociatedIcon(hInt, strFile, lpiIcon)
 
     End Function
@@ -399,14 +404,14 @@ Module modIconTool
     '機能：自身が実行されているプロセスのモジュールハンドルを返します
     '  引数：-
     '  戯値：      - (-)  プロセスのモジュールハンドル
-    Private Function MyGetHInstance() As Integer
+    Private Function MyGetHInstance() As IntPtr
 
         Dim mm As System.Reflection.Module
         Dim ss As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
         Dim tt As System.Reflection.Module() = ss.GetModules
         ' The first module of the executing assembly is the one whose instance handle is taken.
         mm = tt(0)
-        Dim i As Integer = Runtime.InteropServices.Marshal.GetHINSTANCE(mm).ToInt32
+        Dim i As IntPtr = Runtime.InteropServices.Marshal.GetHINSTANCE(mm)
 
         Return i
 

@@ -10,8 +10,8 @@ Module modImageTool
     '==================================================================================='
 
     Public Declare Sub CopyMemory Lib "KERNEL32.DLL" Alias "RtlMoveMemory" _
-            (<[In](), MarshalAs(UnmanagedType.I4)> _
-             ByVal hpvDest As Integer, _
+            (<[In]()> _
+             ByVal hpvDest As IntPtr, _
              <[In](), Out()> _
              ByVal hpvSource() As Byte, _
              ByVal cbCopy As Integer)
@@ -54,7 +54,7 @@ Module modImageTool
         Dim mm As Integer
         Dim xExt As Integer
         Dim yExt As Integer
-        Dim hWMF As Integer
+        Dim hWMF As IntPtr
     End Structure
 
     ''' <summary>
@@ -119,13 +119,13 @@ Module modImageTool
     End Function
 
     Public Function GetPixelColorBits(ByVal nColors As Integer) As Integer
-        nColors = 1
+        Dim nBits As Integer = 1
         If nColors > 16 Then
-            nColors = 256
+            nBits = 8
         ElseIf nColors > 2 Then
-            nColors = 4
+            nBits = 4
         End If
-        Return nColors
+        Return nBits
     End Function
 
     Public Function GetColorPalette(ByVal nColors As Integer) As Imaging.ColorPalette
@@ -188,17 +188,17 @@ Module modImageTool
             System.Drawing.Imaging.PixelFormat.Format8bppIndexed)
 
         Dim np As IntPtr = bmpd.Scan0
-        Dim iAddress As Integer
+        Dim iAddress As IntPtr
         ' A negative Stride means rows run bottom-up in memory, so the lowest address is Scan0
         ' plus Stride times (height - 1). Taking that address lets one contiguous copy cover every
         ' row, and iStride holds the positive row pitch.
         If bmpd.Stride > 0 Then
-            ' CopyMemory takes its destination as a 32-bit Integer address.
-            iAddress = np.ToInt32()
+            ' CopyMemory takes its destination as a pointer-sized address.
+            iAddress = np
         Else
-            iAddress = np.ToInt32() + bmpd.Stride * (iHeight - 1)
+            iAddress = np + bmpd.Stride * (iHeight - 1)
         End If
-        Dim Scan0 As Integer = iAddress 'First scan line address
+        Dim Scan0 As IntPtr = iAddress 'First scan line address
         Dim iStride As Integer = Math.Abs(bmpd.Stride)
 
         ' A VB array bound is the upper index, so this holds iHeight*iStride + 1 bytes. Only
@@ -256,7 +256,7 @@ Module modImageTool
         Dim fResult As Boolean = True
         strExt = LCase(Mid(strFile, InStrRev(strFile, ".") + 1))
         Select Case strExt
-            Case "bmp", "gif", "exif", "Icon", "ico", "jpeg", "jpg", "png", "tiff", "tif"
+            Case "bmp", "gif", "exif", "icon", "ico", "jpeg", "jpg", "png", "tiff", "tif"
             Case Else
                 fResult = False
         End Select
@@ -283,9 +283,12 @@ Module modImageTool
         Dim arrHeaderBytes() As Byte
         ReDim arrHeaderBytes(0 To HeaderSize - 1)
         Dim Success As Integer = GetEnhMetaFileHeader(hEmf, HeaderSize, arrHeaderBytes)
-        Dim ptr As IntPtr = Marshal.UnsafeAddrOfPinnedArrayElement(arrHeaderBytes, 0)
+        ' The array is pinned so that it cannot move while PtrToStructure reads it.
+        Dim hPinned As GCHandle = GCHandle.Alloc(arrHeaderBytes, GCHandleType.Pinned)
+        Dim ptr As IntPtr = hPinned.AddrOfPinnedObject()
         Dim header As tagENHMETAHEADER = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptr,
                                                          GetType(tagENHMETAHEADER)), tagENHMETAHEADER)
+        hPinned.Free()
         Return header.nRecords
     End Function
 
@@ -295,11 +298,13 @@ Module modImageTool
     ''' </summary>
     Public Function GetEnhancedMetaFileRecordCount(ByVal emfBytes() As Byte) As Integer ' tagENHMETAHEADER
         Dim header As New tagENHMETAHEADER()
-        ' Make a pointer to emfBytes.
-        Dim ptr As IntPtr = Marshal.UnsafeAddrOfPinnedArrayElement(emfBytes, 0)
+        ' Make a pointer to emfBytes, pinned so that the array cannot move while it is read.
+        Dim hPinned As GCHandle = GCHandle.Alloc(emfBytes, GCHandleType.Pinned)
+        Dim ptr As IntPtr = hPinned.AddrOfPinnedObject()
         ' Extract info from emfBytes into the structure.
         header = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(ptr,
                                                          GetType(tagENHMETAHEADER)), tagENHMETAHEADER)
+        hPinned.Free()
         Return header.nRecords
     End Function
 
@@ -327,6 +332,8 @@ Module modImageTool
         Dim emf As Imaging.Metafile = CType(vImage.Clone(), Imaging.Metafile)
         Dim emfHandle As IntPtr = emf.GetHenhmetafile()
         GetEnhMetafileArray = GetEnhancedMetaFileArray(emfHandle)
+        ' The handle is detached from the clone, so it is deleted here.
+        DeleteEnhMetaFile(emfHandle)
         emf.Dispose()
         emf = Nothing
     End Function
@@ -362,7 +369,9 @@ Module modImageTool
 
         Dim emf As Imaging.Metafile = CType(vImage.Clone(), Imaging.Metafile)
         Dim emfHandle As IntPtr = emf.GetHenhmetafile()
-        Dim fileHandle As IntPtr = CopyMetaFile(emfHandle, strFile)
+        ' GetHenhmetafile gives an enhanced metafile handle, so the copy is made by the enhanced
+        ' metafile call, and both handles are deleted as enhanced metafiles.
+        Dim fileHandle As IntPtr = CopyEnhMetaFile(emfHandle, strFile)
         If System.IntPtr.Zero.Equals(fileHandle) Then
             strFile = vbNullString
         End If
@@ -424,6 +433,7 @@ Module modImageTool
             Case "ico", "icon"
                 Dim oIcon As New Icon(memStream)
                 oImage = oIcon.ToBitmap()
+                oIcon.Dispose()
             Case "wmf", "emf"
                 oImage = New Imaging.Metafile(memStream)
             Case "emz", "wmz"
@@ -433,7 +443,9 @@ Module modImageTool
                 memStream = New MemoryStream(MyGZipDeCompressBytes(memStream.ToArray()))
                 oImage = New Imaging.Metafile(memStream)
             Case Else
-                oImage = Image.FromStream(memStream)
+                ' A raster image reads from its stream for as long as it lives, so it gets a
+                ' stream of its own that is not closed below.
+                oImage = Image.FromStream(New MemoryStream(arrByteImg))
         End Select
         memStream.Close()
         memStream.Dispose()
@@ -452,8 +464,8 @@ Module modImageTool
     End Function
 
     Public Function GetImageFileFormat(ByVal strFileName As String) As Imaging.ImageFormat
-        ' This splits at the first dot, so "x.png" gives "png" but "a.b.png" gives "b.png".
-        Dim strExtName As String = strFileName.Substring(strFileName.IndexOf(".") + 1)
+        ' This splits at the last dot, so "x.png" and "a.b\x.png" both give "png".
+        Dim strExtName As String = strFileName.Substring(strFileName.LastIndexOf(".") + 1)
         Return GetImageFormat(strExtName)
     End Function
 
@@ -488,7 +500,7 @@ Module modImageTool
                 imgFormat = Imaging.ImageFormat.Emf
             Case "exif"
                 imgFormat = Imaging.ImageFormat.Exif
-            Case "Icon", "ico"
+            Case "icon", "ico"
                 imgFormat = Imaging.ImageFormat.Icon
             Case "jpeg", "jpg"
                 imgFormat = Imaging.ImageFormat.Jpeg

@@ -54,8 +54,9 @@ Module modStringTool
 
     ''' <summary>
     ''' Splits one line into fields at strDelimiter. strQualifier, when given, encloses a field that
-    ''' may hold the delimiter and is dropped; Nothing splits plainly. bContinue makes a run of
-    ''' delimiters count as one; bChangeVariant turns numeric fields into numbers.
+    ''' may hold the delimiter and is dropped (doubled inside it, it stands for itself); Nothing
+    ''' splits plainly. bContinue makes a run of delimiters count as one; bChangeVariant turns
+    ''' numeric fields into numbers.
     ''' </summary>
     Public Function InstrString(ByVal strLine As String, ByVal strDelimiter As String, _
                 Optional ByVal strQualifier As String = Nothing, _
@@ -69,7 +70,14 @@ Module modStringTool
         If IsNothing(strLine) Then strLine = ""
         Do While indexChar < strLine.Length
             If Len(strQualifier) > 0 AndAlso String.CompareOrdinal(strLine, indexChar, strQualifier, 0, strQualifier.Length) = 0 Then
-                bInQuote = Not bInQuote
+                If bInQuote AndAlso String.CompareOrdinal(strLine, indexChar + strQualifier.Length, strQualifier, 0, strQualifier.Length) = 0 Then
+                    ' Inside a qualified field a doubled qualifier stands for one, as MyWriteCSVString
+                    ' writes it.
+                    sbField.Append(strQualifier)
+                    indexChar += strQualifier.Length
+                Else
+                    bInQuote = Not bInQuote
+                End If
                 bQuoted = True
                 bDelimiterLast = False
                 indexChar += strQualifier.Length

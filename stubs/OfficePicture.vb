@@ -130,13 +130,14 @@ Friend Module OfficePicture
         EmptyClipboard()
         SetClipboardData(DataFormats.GetFormat(DataFormats.EnhancedMetafile).Id, SetEnhMetaFileBits(arrEmf.Length, arrEmf))
         If arrWmf IsNot Nothing Then
-            Dim hPict As IntPtr = GlobalAlloc(GMEM_MOVEABLE, New IntPtr(16))
+            Dim hPict As IntPtr = GlobalAlloc(GMEM_MOVEABLE, New IntPtr(24))
             Dim lpPict As IntPtr = GlobalLock(hPict)
-            ' METAFILEPICT: mapping mode, extents in 0.01 mm, metafile handle.
+            ' METAFILEPICT in its native 64-bit layout: mapping mode, extents in 0.01 mm, 4 bytes of
+            ' padding, the pointer-sized metafile handle.
             Marshal.WriteInt32(lpPict, 0, MM_ANISOTROPIC)
             Marshal.WriteInt32(lpPict, 4, bmp.Width * 2540 \ 96)
             Marshal.WriteInt32(lpPict, 8, bmp.Height * 2540 \ 96)
-            Marshal.WriteInt32(lpPict, 12, SetMetaFileBitsEx(arrWmf.Length, arrWmf).ToInt32())
+            Marshal.WriteIntPtr(lpPict, 16, SetMetaFileBitsEx(arrWmf.Length, arrWmf))
             GlobalUnlock(hPict)
             SetClipboardData(DataFormats.GetFormat(DataFormats.MetafilePict).Id, hPict)
         End If

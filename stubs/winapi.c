@@ -1,9 +1,9 @@
 /*
  * Stand-in for the Windows DLLs user32.dll, kernel32.dll and gdi32.dll, which this host does not
  * have: only the clipboard, global memory and metafile calls that ClipboardEx and the Word and
- * Excel stand-ins make. The clipboard lives in this process. Handles are small integers (a slot
- * number plus one), because ClipboardEx reads them as 32-bit Integers. Every handle belongs to the
- * clipboard's data, so EmptyClipboard frees them all.
+ * Excel stand-ins make. The clipboard lives in this process. Handles are pointer-sized and lie
+ * above 4 GB, as they may on 64-bit Windows: HANDLE_BASE plus a slot number plus one. Every handle
+ * belongs to the clipboard's data, so EmptyClipboard frees them all.
  * Built as libwinapi.so beside OfficePic.exe; its App.config maps the three DLL names to it.
  */
 #include <stdint.h>
@@ -12,6 +12,8 @@
 
 #define MAX_HANDLES 64
 #define MAX_FORMATS 16
+#define HANDLE_BASE ((intptr_t)1 << 32)
+#define SLOT(h) blocks[(h) - HANDLE_BASE - 1]
 
 static struct { unsigned char *data; uint32_t size; } blocks[MAX_HANDLES];
 static struct { uint32_t format; intptr_t handle; } formats[MAX_FORMATS];
@@ -25,20 +27,20 @@ static intptr_t new_block(const void *src, uint32_t size)
             if (blocks[i].data == NULL) return 0;
             if (src != NULL) memcpy(blocks[i].data, src, size);
             blocks[i].size = size;
-            return i + 1;
+            return HANDLE_BASE + i + 1;
         }
     }
     return 0;
 }
 
-static int valid(intptr_t h) { return h > 0 && h <= MAX_HANDLES && blocks[h - 1].data != NULL; }
+static int valid(intptr_t h) { return h > HANDLE_BASE && h <= HANDLE_BASE + MAX_HANDLES && SLOT(h).data != NULL; }
 
 static uint32_t copy_bits(intptr_t h, uint32_t cb, unsigned char *buffer)
 {
     if (!valid(h)) return 0;
-    if (buffer == NULL) return blocks[h - 1].size;
-    if (cb > blocks[h - 1].size) cb = blocks[h - 1].size;
-    memcpy(buffer, blocks[h - 1].data, cb);
+    if (buffer == NULL) return SLOT(h).size;
+    if (cb > SLOT(h).size) cb = SLOT(h).size;
+    memcpy(buffer, SLOT(h).data, cb);
     return cb;
 }
 
@@ -82,8 +84,8 @@ intptr_t SetClipboardData(uint32_t format, intptr_t handle)
 
 /* kernel32 */
 intptr_t GlobalAlloc(uint32_t flags, size_t bytes) { (void)flags; return new_block(NULL, (uint32_t)bytes); }
-size_t GlobalSize(intptr_t h) { return valid(h) ? blocks[h - 1].size : 0; }
-void *GlobalLock(intptr_t h) { return valid(h) ? blocks[h - 1].data : NULL; }
+size_t GlobalSize(intptr_t h) { return valid(h) ? SLOT(h).size : 0; }
+void *GlobalLock(intptr_t h) { return valid(h) ? SLOT(h).data : NULL; }
 int GlobalUnlock(intptr_t h) { (void)h; return 0; }
 
 /* gdi32 */

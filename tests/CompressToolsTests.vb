@@ -1,5 +1,5 @@
 ''' <summary>
-''' modCompressTools: values through GZip and Deflate and back, and what corrupt input gives.
+''' modCompressTools: values through GZip and Deflate and back, and corrupt input.
 ''' </summary>
 Public Class CompressToolsTests
     <Fact>
@@ -18,13 +18,10 @@ Public Class CompressToolsTests
     End Sub
 
     <Fact>
-    Public Sub CorruptInputGivesWhatDecompressedBeforeTheFault()
-        Dim arrData() As Byte = Enumerable.Range(0, 200000).Select(Function(i) CByte((i * 7919) Mod 251)).ToArray()
-        Dim arrGZip() As Byte = MyGZipCompressBytes(arrData)
-        Dim arrPart() As Byte = MyGZipDeCompressBytes(arrGZip.Take(arrGZip.Length \ 2).ToArray())
-        Assert.InRange(arrPart.Length, 1, arrData.Length - 1)
-        Assert.Equal(arrData.Take(arrPart.Length), arrPart)
-
-        Assert.Empty(MyDeflateDeCompressBytes(New Byte() {&HFF, &HFF, &HFF}))
+    Public Sub CorruptInputThrowsInsteadOfGivingPartialData()
+        Dim arrGZip() As Byte = MyGZipCompress("擷取圖片 OfficePic")
+        arrGZip(12) = arrGZip(12) Xor &HFF
+        Assert.ThrowsAny(Of IOException)(Sub() MyGZipDeCompressBytes(arrGZip))
+        Assert.ThrowsAny(Of IOException)(Sub() MyDeflateDeCompressBytes(New Byte() {&HFF, &HFF, &HFF}))
     End Sub
 End Class

@@ -30,4 +30,14 @@ Public Class FileToolTests
         Assert.Equal(New Object() {1.0, 2.0, "x"}, MyReadGeneralArrayLines("1  2 x", " ", True, bChangeVariant:=True)(0))
         Assert.Equal(New Object() {"1", "", "2", "x"}, MyReadGeneralArrayLines("1  2 x")(0))
     End Sub
+
+    <Fact>
+    Public Sub DirOfAFolderListsItsSubfoldersToo()
+        Dim strPath As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(strPath, "sub"))
+        File.WriteAllText(Path.Combine(strPath, "a"), "")
+        File.WriteAllText(Path.Combine(strPath, "sub", "b"), "")
+        Dim arrNames() As String = CType(MyDir(strPath, bSearchSub:=True), Object()).Cast(Of String).OrderBy(Function(f) f).ToArray()
+        Assert.Equal({"a", "sub", "sub\b"}, arrNames)
+    End Sub
 End Class

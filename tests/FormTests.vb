@@ -42,14 +42,18 @@ Public Class FormTests
     ''' <summary>
     ''' Answers the next modal dialog from inside its message loop as a user does: types strText
     ''' into its upper plain combo box (a file dialog's name box), or else picks the first folder of
-    ''' its tree, and presses its accept button.
+    ''' its tree, and presses its accept button, or with bCancel its cancel button.
     ''' </summary>
-    Private Sub AnswerDialog(ByVal strText As String)
+    Private Sub AnswerDialog(ByVal strText As String, Optional ByVal bCancel As Boolean = False)
         Dim tmr As New Timer() With {.Interval = 300}
         AddHandler tmr.Tick, Sub()
                                  Dim dlg As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal)
                                  If dlg Is Nothing Then Return
                                  tmr.Stop()
+                                 If bCancel Then
+                                     CType(dlg.CancelButton, Button).PerformClick()
+                                     Return
+                                 End If
                                  If strText IsNot Nothing Then
                                      FindControls(Of ComboBox)(dlg).Where(Function(c) c.GetType() Is GetType(ComboBox)).OrderBy(Function(c) c.Top).First().Text = strText
                                  Else
@@ -70,6 +74,11 @@ Public Class FormTests
         Dim strFile As String = Docx((Png(5, 5), True))
         Using frm As New frmWordPic()
             frm.Show()
+            AnswerDialog(Nothing, bCancel:=True)
+            frm.btnWordFile.PerformClick()
+            Assert.Equal("", frm.txtWordFile.Text)
+            Assert.Equal("", frm.txtPicDir.Text)
+
             AnswerDialog(strFile)
             frm.btnWordFile.PerformClick()
             Assert.Equal(strFile, frm.txtWordFile.Text)
@@ -157,6 +166,18 @@ Public Class FormTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DamagedFileStillQuitsWordAndExcel()
+        For Each strApp As String In {"Word", "Excel"}
+            Dim lstStatus As New List(Of String)
+            Dim strFile As String = Path.Combine(NewFolder(), If(strApp = "Word", "bad.docx", "bad.xlsx"))
+            File.WriteAllText(strFile, "not a zip")
+            Assert.ThrowsAny(Of InvalidDataException)(Sub() Convert(strFile, "png", lstStatus:=lstStatus))
+            Assert.Equal("正在釋放 " & strApp & ".Application 物件", lstStatus.Last())
+        Next
+        Application.OpenForms.OfType(Of frmWordPic).ToList().ForEach(Sub(frm) frm.Dispose())
+    End Sub
+
     ''' <summary>
     ''' Copies a picture as Word does, through the stand-in that CreateObject finds.
     ''' </summary>
@@ -192,5 +213,8 @@ Public Class FormTests
         Assert.Equal(Wmf().Skip(22), ClipboardEx.GetBytes(DataFormats.MetafilePict))
         Assert.Equal(3, modImageTool.GetEnhancedMetaFileRecordCount(ClipboardEx.GetStream(DataFormats.EnhancedMetafile).ToArray()))
         Assert.NotEqual(IntPtr.Zero, ClipboardEx.GetHandle(DataFormats.EnhancedMetafile))
+
+        Clipboard.SetText("not a picture")
+        Assert.Null(ClipboardEx.GetImage())
     End Sub
 End Class
