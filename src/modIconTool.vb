@@ -279,7 +279,7 @@ Module modIconTool
     '                → Visual Basic and Vb ScriptエディションVB関数 6.0
     '                → Microsoft Platform SDK → Shell Basics → Shell Reference
     '                → Structures → SHFILEINFO
-    Public Function GetIconIamgeFromFile(ByVal strFile As String,
+    Public Function GetIconImageFromFile(ByVal strFile As String,
                                       Optional ByVal lpiIcon As Integer = 0,
                                       Optional ByVal nFlags As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON) As Image
         Dim hImg As Image
@@ -290,7 +290,7 @@ Module modIconTool
         Return hImg
     End Function
 
-    Public Function LoadIconIamgeFile(ByVal strFile As String) As Image
+    Public Function LoadIconImageFile(ByVal strFile As String) As Image
         ' Icon throws if the file is missing or is not an icon file, and nothing here catches
         ' that.
         Dim hIcon As New Icon(strFile)
@@ -363,9 +363,7 @@ Module modIconTool
                            ) As System.IntPtr
         ' SHGFI_ICON is always added so hIcon is filled in. A failed lookup leaves it zero.
         nFlags = nFlags Or enuIconSizeIndex.SHGFI_ICON
-        Dim gg As System.IntPtr = SHGetFileIconHandle(strFile, lpiIcon, nFlags, enuHandleIcon.hIcon)
-
-        Return gg
+        Return SHGetFileIconHandle(strFile, lpiIcon, nFlags, enuHandleIcon.hIcon)
 
     End Function
 
@@ -395,8 +393,7 @@ Module modIconTool
     Public Function myExtractAssociatedIcon(ByVal strFile As String, Optional ByVal lpiIcon As Integer = 0) As IntPtr
 
         ' ExtractAssociatedIcon uses this module handle of this assembly as its instance handle.
-        Dim hInt As IntPtr = MyGetHInstance()
-        Return ExtractAssociatedIcon(hInt, strFile, lpiIcon)
+        Return ExtractAssociatedIcon(MyGetHInstance(), strFile, lpiIcon)
 
     End Function
 
@@ -406,14 +403,10 @@ Module modIconTool
     '  戯値：      - (-)  プロセスのモジュールハンドル
     Private Function MyGetHInstance() As IntPtr
 
-        Dim mm As System.Reflection.Module
-        Dim ss As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
-        Dim tt As System.Reflection.Module() = ss.GetModules
+        Dim asmExecuting As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
+        Dim arrModules As System.Reflection.Module() = asmExecuting.GetModules
         ' The first module of the executing assembly is the one whose instance handle is taken.
-        mm = tt(0)
-        Dim i As IntPtr = Runtime.InteropServices.Marshal.GetHINSTANCE(mm)
-
-        Return i
+        Return Runtime.InteropServices.Marshal.GetHINSTANCE(arrModules(0))
 
     End Function
 

@@ -93,13 +93,12 @@ Module modImageTool
 
     Public Function GetBitmapIntegerArray(ByVal oBitmap As Object) As Integer()
         Dim nBits As Integer
-        Dim iWidth As Object = oBitmap.Width * oBitmap.Height
+        Dim nPixels As Integer = oBitmap.Width * oBitmap.Height
         Dim hBmp As IntPtr = oBitmap.GetHbitmap()
         Dim TempArr() As Integer
-        ReDim TempArr(0 To iWidth - 1)
-        ' iWidth holds width times height, so the buffer has one 4-byte Integer per pixel. A 10x5
-        ' bitmap gives 50 entries, or 200 bytes.
-        nBits = GetBitmapBits(hBmp, 4 * iWidth, TempArr)
+        ReDim TempArr(0 To nPixels - 1)
+        ' The buffer has one 4-byte Integer per pixel: a 10x5 bitmap gives 50 entries, or 200 bytes.
+        nBits = GetBitmapBits(hBmp, 4 * nPixels, TempArr)
         ' The HBITMAP from GetHbitmap is a GDI object that lives until DeleteObject frees it.
         DeleteObject(hBmp)
         Return TempArr
@@ -188,17 +187,16 @@ Module modImageTool
             System.Drawing.Imaging.PixelFormat.Format8bppIndexed)
 
         Dim np As IntPtr = bmpd.Scan0
-        Dim iAddress As IntPtr
-        ' A negative Stride means rows run bottom-up in memory, so the lowest address is Scan0
+        Dim Scan0 As IntPtr 'First scan line address
+        ' A negative Stride means rows run bottom-up in memory, so the lowest address is bmpd.Scan0
         ' plus Stride times (height - 1). Taking that address lets one contiguous copy cover every
         ' row, and iStride holds the positive row pitch.
         If bmpd.Stride > 0 Then
             ' CopyMemory takes its destination as a pointer-sized address.
-            iAddress = np
+            Scan0 = np
         Else
-            iAddress = np + bmpd.Stride * (iHeight - 1)
+            Scan0 = np + bmpd.Stride * (iHeight - 1)
         End If
-        Dim Scan0 As IntPtr = iAddress 'First scan line address
         Dim iStride As Integer = Math.Abs(bmpd.Stride)
 
         ' A VB array bound is the upper index, so this holds iHeight*iStride + 1 bytes. Only
@@ -383,7 +381,7 @@ Module modImageTool
 
     End Function 'SaveMetafile
 
-    Public Function SaveIamgeFile(ByVal vImage As Image, ByVal strFile As String) As String
+    Public Function SaveImageFile(ByVal vImage As Image, ByVal strFile As String) As String
         Dim myImgFormat As Imaging.ImageFormat
         Dim strTypeName As String
         Dim strExtName As String
@@ -416,7 +414,7 @@ Module modImageTool
                 vImage.Save(strFile, myImgFormat)
         End Select
 
-        SaveIamgeFile = strFile
+        SaveImageFile = strFile
 
     End Function
 
@@ -452,7 +450,7 @@ Module modImageTool
         LoadImageFile = oImage
     End Function
 
-    Public Function BytesToRasterIamge(ByVal arrBytes() As Byte) As Image
+    Public Function BytesToRasterImage(ByVal arrBytes() As Byte) As Image
         Dim ms As New MemoryStream()
         Dim fLen As Integer = UBound(arrBytes) + 1
         ms.Write(arrBytes, 0, fLen)
