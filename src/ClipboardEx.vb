@@ -68,7 +68,7 @@ Public Class ClipboardEx
 
 		ReDim lpData(nSizeBits - 1)
 
-		Dim Result As Integer = GetBitmapBits(hBitmap, nSizeBits, lpData)
+		GetBitmapBits(hBitmap, nSizeBits, lpData)
 
 		Return lpData
 	End Function
@@ -80,7 +80,7 @@ Public Class ClipboardEx
 
 		ReDim lpData(nSizeBits - 1)
 
-		Dim Result As Integer = GetEnhMetaFileBits(hEMF, nSizeBits, lpData)
+		GetEnhMetaFileBits(hEMF, nSizeBits, lpData)
 
 		Return lpData
 	End Function
@@ -92,7 +92,7 @@ Public Class ClipboardEx
 
 		ReDim lpData(nSizeBits - 1)
 
-		Dim Result As Integer = GetMetaFileBitsEx(hWMF, nSizeBits, lpData)
+		GetMetaFileBitsEx(hWMF, nSizeBits, lpData)
 
 		Return lpData
 	End Function
@@ -176,9 +176,7 @@ Public Class ClipboardEx
 
 						GlobalUnlock(hClipMemory)
 
-						Dim hWinMetaFile As IntPtr = mMetaFilePict.hWMF
-
-						GetBytes = GetWindowMetaFileArray(hWinMetaFile)
+						GetBytes = GetWindowMetaFileArray(mMetaFilePict.hWMF)
 					Case "Bitmap"
 						' Saves a whole BMP file, headers included, not the raw bits that
 						' GetBitmapBits would give.

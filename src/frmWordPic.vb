@@ -134,7 +134,6 @@ Public Class frmWordPic
         Dim xlApp, xlFile, sheet As Object
         Dim iSheetI, iShapeI, iCount, iShapeCount As Integer
         Dim strPicFile As String
-        Dim SaveImageFormat As System.Drawing.Imaging.ImageFormat
         Dim strFileType As String
         Dim bClipAsMetafile As Boolean
 
@@ -148,7 +147,6 @@ Public Class frmWordPic
 
             'copy cell image as bitmap
             strFileType = cboFileType.Text
-            SaveImageFormat = modImageTool.GetImageFormat(strFileType)
             bClipAsMetafile = chkAutoExportEMF.Checked
 
             ' iCount is not reset per sheet, so numbering runs on across the workbook.
@@ -226,7 +224,6 @@ Public Class frmWordPic
         Dim wdApp, wdFile As Object
         Dim iShapeI, iCount, iShapeCount As Integer
         Dim strPicFile As String
-        Dim SaveImageFormat As System.Drawing.Imaging.ImageFormat
         Dim strFileType As String
         Dim bClipAsMetafile As Boolean
 
@@ -240,7 +237,6 @@ Public Class frmWordPic
 
             'copy inline shape image as bitmap
             strFileType = cboFileType.Text
-            SaveImageFormat = modImageTool.GetImageFormat(strFileType)
             bClipAsMetafile = chkAutoExportEMF.Checked
 
             ' This stops Word from showing prompts that would block the automated loop.

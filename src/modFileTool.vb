@@ -304,10 +304,8 @@ Module modFileTool
 
     '創立目錄
     Public Function MyCreateDirectory(ByVal strPath As String) As Boolean
-        Dim dirPath As DirectoryInfo
-
         Try
-            dirPath = System.IO.Directory.CreateDirectory(strPath)
+            System.IO.Directory.CreateDirectory(strPath)
         Catch ex As Exception
             Return False
         End Try
@@ -355,7 +353,7 @@ Module modFileTool
         Dim arrResults() As String, indexFile As Integer, strPath As String, strDir As String
         Dim indexFileUBound As Integer = -1, arrSubResults() As Object
         Dim strFileName2 As String
-        Dim indexSubResults As Integer, indexSubPath As Integer
+        Dim indexSubPath As Integer
 
         ReDim arrResults(0)
         strPath = modFileTool.MyGetPathName(strFilename)
@@ -533,7 +531,7 @@ Module modFileTool
 
     Public Function MySaveBinaryFile(ByVal arrBytes() As Byte, ByVal lpFilename As String, _
             Optional ByVal hFileSeek As Long = 0, Optional ByVal nFileMode As System.IO.FileMode = IO.FileMode.Create) As Object
-        Dim fsOutput As FileStream, lPos As Long
+        Dim fsOutput As FileStream
 
         If Not IsDirectoryExist(MyGetPathName(lpFilename)) Then MyCreateDirectory(MyGetPathName(lpFilename))
         '開啟檔案尾寫檔，解決第一行前貼上的問題，所以必須要參考原檔大小
@@ -555,7 +553,7 @@ Module modFileTool
                            Optional ByVal hFileSeek As Long = 0, _
                            Optional ByVal GetLen As Long = 0) As Byte()
         Dim bytesFile As Byte()
-        Dim indexInLayer As Integer, nLen As Long
+        Dim nLen As Long
 
         Dim fileInfo As IO.FileInfo = New System.IO.FileInfo(lpFilename)
 
@@ -564,8 +562,6 @@ Module modFileTool
         If Not fileInfo.Exists Then Return Nothing
         Dim fsInput As FileStream = Nothing
         Try
-            Dim yValue As Long
-
             nLen = fileInfo.Length
             If nLen = 0 Then Return Nothing
             ' The count is what remains after hFileSeek, and GetLen > 0 caps it. A 100-byte file
@@ -577,7 +573,7 @@ Module modFileTool
             fsInput = fileInfo.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
             ReDim bytesFile(nLen - 1)
             fsInput.Position = hFileSeek
-            yValue = fsInput.Read(bytesFile, 0, nLen)
+            fsInput.Read(bytesFile, 0, nLen)
             fsInput.Close()
             fsInput.Dispose()
             Return bytesFile

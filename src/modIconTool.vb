@@ -315,7 +315,6 @@ Module modIconTool
                            Optional ByVal nFlags As enuIconSizeIndex = enuIconSizeIndex.SHGFI_LARGEICON,
                            Optional ByVal HandleIcon As enuHandleIcon = enuHandleIcon.[hIcon]
                            ) As IntPtr
-        Dim lRet As Integer
         Dim hSysImLst As IntPtr
         Dim SHFI As SHFILEINFO
         Dim hIconHandle As IntPtr

@@ -92,13 +92,12 @@ Module modImageTool
     End Structure
 
     Public Function GetBitmapIntegerArray(ByVal oBitmap As Object) As Integer()
-        Dim nBits As Integer
         Dim nPixels As Integer = oBitmap.Width * oBitmap.Height
         Dim hBmp As IntPtr = oBitmap.GetHbitmap()
         Dim TempArr() As Integer
         ReDim TempArr(0 To nPixels - 1)
         ' The buffer has one 4-byte Integer per pixel: a 10x5 bitmap gives 50 entries, or 200 bytes.
-        nBits = GetBitmapBits(hBmp, 4 * nPixels, TempArr)
+        GetBitmapBits(hBmp, 4 * nPixels, TempArr)
         ' The HBITMAP from GetHbitmap is a GDI object that lives until DeleteObject frees it.
         DeleteObject(hBmp)
         Return TempArr
@@ -280,7 +279,7 @@ Module modImageTool
         Dim HeaderSize As Integer = GetEnhMetaFileHeader(hEmf, 0, Nothing)
         Dim arrHeaderBytes() As Byte
         ReDim arrHeaderBytes(0 To HeaderSize - 1)
-        Dim Success As Integer = GetEnhMetaFileHeader(hEmf, HeaderSize, arrHeaderBytes)
+        GetEnhMetaFileHeader(hEmf, HeaderSize, arrHeaderBytes)
         ' The array is pinned so that it cannot move while PtrToStructure reads it.
         Dim hPinned As GCHandle = GCHandle.Alloc(arrHeaderBytes, GCHandleType.Pinned)
         Dim ptr As IntPtr = hPinned.AddrOfPinnedObject()
@@ -312,7 +311,7 @@ Module modImageTool
         Dim BufferSize As Integer = GetEnhMetaFileBits(hEMF, Nothing, Nothing)
         Dim arrEMFBits() As Byte
         ReDim arrEMFBits(0 To BufferSize - 1)
-        Dim Success As Integer = GetEnhMetaFileBits(hEMF, BufferSize, arrEMFBits)
+        GetEnhMetaFileBits(hEMF, BufferSize, arrEMFBits)
         Return arrEMFBits
     End Function
 
@@ -320,7 +319,7 @@ Module modImageTool
         Dim BufferSize As Integer = GetMetaFileBitsEx(hWMF, Nothing, Nothing)
         Dim arrWMFBits() As Byte
         ReDim arrWMFBits(0 To BufferSize - 1)
-        Dim Success As Integer = GetMetaFileBitsEx(hWMF, BufferSize, arrWMFBits)
+        GetMetaFileBitsEx(hWMF, BufferSize, arrWMFBits)
         Return arrWMFBits
     End Function
 
