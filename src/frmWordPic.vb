@@ -11,26 +11,25 @@ Public Class frmWordPic
         Dim imgFmt As System.Drawing.Imaging.ImageFormat
         Dim cbform As DataFormats.Format
 
-        ' ibMode records what the clipboard holds: 0 means nothing usable, 1 the bitmap path, 2 a
-        ' forced EMF save. The value is later cast to ClipboardEx.ClipboardImageFormat, so it has
-        ' to line up with that enum.
+        ' ibMode records what the clipboard holds: 0 means nothing usable, Bitmap the bitmap path,
+        ' MetaFile a forced EMF save. It is later read as a ClipboardEx.ClipboardImageFormat.
         If bEmfFirst AndAlso ClipboardEx.ContainsImage(ClipboardEx.ClipboardImageFormat.MetaFile) Then
             btImage = ClipboardEx.GetBytes(DataFormats.EnhancedMetafile)
             ' A metafile of 20 records or fewer does not force EMF; the user's chosen type is
             ' kept.
             If modImageTool.GetEnhancedMetaFileRecordCount(btImage) > 20 Then
-                ibMode = 2
+                ibMode = ClipboardEx.ClipboardImageFormat.MetaFile
                 strFileType = "emf"
             Else
-                ibMode = 1
+                ibMode = ClipboardEx.ClipboardImageFormat.Bitmap
             End If
         ElseIf ClipboardEx.ContainsImage(ClipboardEx.ClipboardImageFormat.Bitmap) Then
-            ibMode = 1
+            ibMode = ClipboardEx.ClipboardImageFormat.Bitmap
         End If
 
         If ibMode > 0 Then
-            ' When ibMode is 2, strFileType is already "emf", so Case Else only ever runs with
-            ' ibMode 1.
+            ' When ibMode is MetaFile, strFileType is already "emf", so Case Else only ever runs
+            ' with Bitmap.
             Select Case strFileType
                 Case "emf", "emz", "wmf", "wmz"
                     ' The outer Case admits only these four types, so one branch always sets
