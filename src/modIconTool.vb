@@ -323,8 +323,8 @@ Module modIconTool
 
         SHFI.iIcon = lpiIcon
         ' The buffers are filled out to the same lengths as their SizeConst values of 260 and 80.
-        SHFI.szDisplayName = New String(CChar(ChrW(0)), 260)
-        SHFI.szTypeName = New String(CChar(ChrW(0)), 80)
+        SHFI.szDisplayName = New String(ChrW(0), 260)
+        SHFI.szTypeName = New String(ChrW(0), 80)
 
         ' With SHGFI_SYSICONINDEX set, the return value is the system image list handle, which is
         ' what the hImageList case hands back.

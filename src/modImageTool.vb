@@ -471,7 +471,7 @@ Module modImageTool
         ' ImageFormat.ToString gives names such as "Jpeg", which are mapped to the usual file
         ' extensions.
         Dim strExtName As String = LCase(imgFormat.ToString())
-        Select Case LCase(strExtName)
+        Select Case strExtName
             Case "jpeg"
                 strExtName = "jpg"
             Case "icon"
