@@ -179,7 +179,7 @@ Module modCommonDialog
                                     Optional ByVal bAddNewFolder As Boolean = True,
                                     Optional ByVal hWnd As Long = 0) As String
         Dim fBD As System.Windows.Forms.FolderBrowserDialog
-        Dim strRested As String
+        Dim strSelectedPath As String
         '
         fBD = New System.Windows.Forms.FolderBrowserDialog
         '
@@ -195,10 +195,10 @@ Module modCommonDialog
             ' The dialog result is not tested. The return is whatever SelectedPath holds
             ' afterwards, which is empty for a new dialog that was cancelled.
             .ShowDialog()
-            strRested = .SelectedPath
+            strSelectedPath = .SelectedPath
         End With
         '
-        Return strRested
+        Return strSelectedPath
         '
     End Function
 End Module
