@@ -96,7 +96,7 @@ Module TestFiles
     Function Xlsx(ByVal ParamArray arrSheets() As (Name As String, Pictures As Byte()(), Chart As Boolean)) As String
         Dim strFile As String = Path.Combine(NewFolder(), "test.xlsx")
         Dim dictParts As New Dictionary(Of String, Object)
-        Const X As String = "xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"" xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships"""
+        Const NS_SHEET As String = "xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"" xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships"""
         Dim sbSheets As New StringBuilder()
         For n As Integer = 1 To arrSheets.Length
             Dim sheet = arrSheets(n - 1)
@@ -112,12 +112,12 @@ Module TestFiles
                     "<xdr:graphicFrame><c:chart xmlns:c=""http://schemas.openxmlformats.org/drawingml/2006/chart""/></xdr:graphicFrame></xdr:twoCellAnchor>")
             End If
             sbSheets.Append($"<sheet name=""{sheet.Name}"" r:id=""rId{n}""/>")
-            dictParts($"xl/worksheets/sheet{n}.xml") = $"<worksheet {X}><drawing r:id=""rId1""/></worksheet>"
+            dictParts($"xl/worksheets/sheet{n}.xml") = $"<worksheet {NS_SHEET}><drawing r:id=""rId1""/></worksheet>"
             dictParts($"xl/worksheets/_rels/sheet{n}.xml.rels") = Relations({$"../drawings/drawing{n}.xml"})
             dictParts($"xl/drawings/drawing{n}.xml") = "<xdr:wsDr xmlns:xdr=""http://schemas.openxmlformats.org/drawingml/2006/spreadsheetDrawing"" " & NS & ">" & sbDrawing.ToString() & "</xdr:wsDr>"
             dictParts($"xl/drawings/_rels/drawing{n}.xml.rels") = Relations(Enumerable.Range(1, sheet.Pictures.Length).Select(Function(i) strMedia & i).ToArray())
         Next
-        dictParts("xl/workbook.xml") = $"<workbook {X}><sheets>{sbSheets}</sheets></workbook>"
+        dictParts("xl/workbook.xml") = $"<workbook {NS_SHEET}><sheets>{sbSheets}</sheets></workbook>"
         dictParts("xl/_rels/workbook.xml.rels") = Relations(Enumerable.Range(1, arrSheets.Length).Select(Function(n) $"worksheets/sheet{n}.xml").ToArray())
         WriteZip(strFile, dictParts)
         Return strFile
